@@ -42,7 +42,7 @@ Class AppBundle
         ' [basicdata]\LocalLow\Autodesk
 
         Dim dirs() As String = {basicdir, commondir, pfx86, pf64}
-        For Each dir In dirs
+        For Each dir As String In dirs
             '[basicdata]\Roaming\Autodesk\ApplicationPlugins
 
             Dim acaddir As String = System.IO.Path.Combine(dir, "Autodesk", "ApplicationPlugins")
