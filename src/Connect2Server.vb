@@ -82,7 +82,7 @@ Friend Class Connect2Server
 
     Public Shared ReadOnly Property ActiveConnect2Server As Connect2Server
         Get
-            Return GetConnect2Server(MyPasswords.mLicense_MY())
+            Return GetConnect2Server(MyPasswords.mLicense_MY)
         End Get
     End Property
 

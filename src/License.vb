@@ -179,10 +179,9 @@ Friend Class License
             start = Now.ToBinary.ToString
             mRegKey.SetValue(const_TrialStartName, start)
         End If
-        Dim trialEnd = Date.FromBinary(Long.Parse(start)).Date.AddDays(mOptions.TrialLimit)
+        daysLeft = mOptions.TrialLimit - (Now - Date.FromBinary(Long.Parse(start))).Days
         Dim extended = RegValue(const_TrialEndName)
-        If extended <> "" AndAlso Date.FromBinary(Long.Parse(extended)) > trialEnd Then trialEnd = Date.FromBinary(Long.Parse(extended))
-        daysLeft = CInt(Math.Floor((trialEnd - Now).TotalDays))
+        If extended <> "" Then daysLeft = Math.Max(daysLeft, (Date.FromBinary(Long.Parse(extended)) - Now.Date).Days)
         If daysLeft < 0 Then Return ""
         Return MyPasswords.const_Licensed
     End Function

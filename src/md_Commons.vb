@@ -1,5 +1,4 @@
 Imports System.Globalization
-Imports System.IO
 Imports System.Security.Principal
 Imports System.Threading
 
@@ -18,7 +17,7 @@ Friend Module md_Commons
 
     ''' <summary>The volume serial number of the drive; "" is the system drive.</summary>
     Friend Function DriveSerialNumber(drive As String) As Integer
-        If drive = "" Then drive = Path.GetPathRoot(Environment.SystemDirectory)
+        If drive = "" Then drive = Left(Environment.SystemDirectory, 3)
         Return CreateObject("Scripting.FileSystemObject").GetDrive(drive).SerialNumber
     End Function
 
