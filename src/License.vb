@@ -170,7 +170,8 @@ Friend Class License
     ''' </summary>
     Function TrialOK(ByRef daysLeft As Integer, ByRef elapsed As Boolean) As String
         If mOptions.TrialMode = TrialMode.ModelSpaceCount Then
-            If mOptions.AcadAppCOM.ActiveDocument.ModelSpace.Count < mOptions.TrialLimit Then Return MyPasswords.const_Licensed
+            ' Without the host's application object there is no drawing to count.
+            If mOptions.AcadAppCOM Is Nothing OrElse mOptions.AcadAppCOM.ActiveDocument.ModelSpace.Count < mOptions.TrialLimit Then Return MyPasswords.const_Licensed
             Return ""
         End If
         Dim start = RegValue(const_TrialStartName)
