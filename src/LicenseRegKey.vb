@@ -38,10 +38,10 @@ Namespace AlviRio
         Public Sub DelValue(keyname)
             Try
                 If regkey IsNot Nothing AndAlso Not mregkeyIsReadOnly Then
-                    regkey.DeleteSubKey(keyname)
+                    regkey.DeleteValue(keyname, False)
                 End If
                 If regkey_cu IsNot Nothing AndAlso Not mregkey_cuIsReadOnly Then
-                    regkey_cu.DeleteSubKey(keyname)
+                    regkey_cu.DeleteValue(keyname, False)
                 End If
 
             Catch ex As Exception
