@@ -16,7 +16,7 @@ Module Example
             .iCode = "EX1", .ProductName = "Example Day Trial", .ProductVersion = New Version(1, 0),
             .TrialMode = License.TrialMode.RegistryRead, .TrialLimit = 30})
         Dim sizeTrial As New License(New LicenseOptions With {
-            .iCode = "EX2", .ProductName = "Example Drawing Size Trial", .ProductVersion = New Version(1, 0),
+            .iCode = "EXDC", .ProductName = "Example Drawing Checker", .ProductVersion = New Version(1, 0),
             .TrialMode = License.TrialMode.ModelSpaceCount, .TrialLimit = 700, .AcadAppCOM = acad})
         Dim freeApp As New License(New LicenseOptions With {
             .ProductName = "Example Free App", .ProductVersion = New Version(1, 0)})
@@ -27,7 +27,7 @@ Module Example
             Dim trial = lic.TrialOK(daysLeft, elapsed)
             Console.WriteLine(lic.Name)
             Console.WriteLine("  licensed: " & If(licensed = "", "not licensed", licensed))
-            Console.WriteLine("  trial: " & If(trial = "", "over", trial) &
+            If Not lic.mOptions.Free Then Console.WriteLine("  trial: " & If(trial = "", "over", trial) &
                               If(lic.mOptions.TrialMode = License.TrialMode.RegistryRead, ", days left " & daysLeft & If(elapsed, "", " (first use)"), ""))
         Next
 
