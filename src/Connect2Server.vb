@@ -87,7 +87,7 @@ Friend Class Connect2Server
     End Property
 
     Private Sub New(ByVal mLicense_MY)
-        Me.mLicense_MY = MyPasswords.mLicense_MY
+        Me.mLicense_MY = mLicense_MY
         mConfig = LicenseConfig.GetConfig(mLicense_MY)
 
         ServerAddress = mConfig.Config_ServerAddress
@@ -136,7 +136,7 @@ Friend Class Connect2Server
             Dim thisLicenseA As String = ""
             str = mConfig.Config_starter_licenses
             If str = "" Then Exit Sub
-            str = XProtocol.CynotiaCrypto.Decrypt(str, "")
+            str = XProtocol.CynotiaCrypto.Decrypt(str, "<ENCRYPTION_KEY>")
 
             Dim strarr() As String
             strarr = str.Split(New String() {vbCrLf}, StringSplitOptions.None)

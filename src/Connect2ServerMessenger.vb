@@ -52,6 +52,7 @@ Friend Class Connect2ServerMessenger
                 ' Disconnected.
                 Dim t As IAsyncResult = client.BeginConnect(mParent.ServerAddress, CInt(mPortNumber), New AsyncCallback(AddressOf callback_Connect), Nothing)
             Catch ex As Exception
+                mNoServer = True
                 Disconnect()
             End Try
         Else
@@ -63,6 +64,7 @@ Friend Class Connect2ServerMessenger
         If client Is Nothing Then
             ' ignore
         ElseIf client.Connected Then
+            mNoServer = False
             Try
                 Dim stream As System.Net.Sockets.NetworkStream = client.GetStream
                 ' The buffer is passed as the async state so that callback_Read can get the bytes
@@ -73,7 +75,6 @@ Friend Class Connect2ServerMessenger
                 If mPendingMessages.Count > 0 Then
                     For Each m In mPendingMessages
                         Send(m)
-                        Exit For
                     Next
                     mPendingMessages.Clear()
                 End If
@@ -83,6 +84,7 @@ Friend Class Connect2ServerMessenger
                 Disconnect()
             End Try
         Else
+            mNoServer = True
             Disconnect()
         End If
     End Sub
