@@ -5,7 +5,7 @@ Imports System.Net.Sockets
 Module TestSupport
     ''' <summary>A path below the repository's root folder.</summary>
     Function RepoPath(ParamArray parts As String()) As String
-        Dim dir = AppDomain.CurrentDomain.BaseDirectory.TrimEnd("/"c, "\"c)
+        Dim dir = Path.GetDirectoryName(Reflection.Assembly.GetExecutingAssembly().Location)
         Do Until Directory.Exists(Path.Combine(dir, "stubs"))
             dir = Path.GetDirectoryName(dir)
         Loop
