@@ -136,7 +136,7 @@ Public Class LicenseTests
         Assert.False(XMessage.IsMessageComplete(received))
         received.AddRange(bytes.Skip(10))
         Assert.True(XMessage.IsMessageComplete(received))
-        Dim reply As KeyValuePair(Of Integer, String)
+        Dim reply As New KeyValuePair(Of Integer, String)
         Assert.Equal("request text", XMessage.FromByteArray(received.ToArray).Decrypt(reply))
 
         ' The reply is encrypted with the key the request carried, and only its sender reads it.
