@@ -94,6 +94,14 @@ Public Class AppsTests
         Assert.Equal("567", MyPasswords.const_portnumber_prefix)
         Assert.Same(defaultLicenses, License.mCollection)
         Assert.False(License.mCollection.Contains(lic.mOptions.iCode))
+
+        ' The vendor's licence still asks its server with the vendor's password.
+        Dim c2s As Connect2Server = Nothing
+        WithDialogs(Sub()
+                        Connect2Server.ResetAll()
+                        c2s = Connect2Server.GetConnect2Server(lic)
+                    End Sub)
+        Assert.Equal("EXAMPLE_VENDOR_PASSWORD", c2s.mconst_Password())
     End Sub
 
     <Fact>
