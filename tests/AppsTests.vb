@@ -95,13 +95,9 @@ Public Class AppsTests
         Assert.Same(defaultLicenses, License.mCollection)
         Assert.False(License.mCollection.Contains(lic.mOptions.iCode))
 
-        ' The vendor's licence still asks its server with the vendor's password.
-        Dim c2s As Connect2Server = Nothing
-        WithDialogs(Sub()
-                        Connect2Server.ResetAll()
-                        c2s = Connect2Server.GetConnect2Server(lic)
-                    End Sub)
-        Assert.Equal("EXAMPLE_VENDOR_PASSWORD", c2s.mconst_Password())
+        ' A Connect2Server made now for the vendor's licence asks with the vendor's password.
+        Connect2Server.mConnect2Servers.Remove(lic.My_mLicense_MY())
+        Assert.Equal("EXAMPLE_VENDOR_PASSWORD", Connect2Server.GetConnect2Server(lic).mconst_Password())
     End Sub
 
     <Fact>
