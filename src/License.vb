@@ -127,9 +127,7 @@ Friend Class License
 
     Sub ReInitElevatedLicense()
         mRegKey = New LicenseRegKey(Me)
-        mActivationKey = mRegKey.GetValue(const_KeyName, True)
-        If mActivationKey = "" Then mActivationKey = mRegKey.GetValue(const_KeyName, False)
-        If mActivationKey Is Nothing Then mActivationKey = ""
+        mActivationKey = If(RegValue(const_KeyName), "")
     End Sub
 
     Private Function RegValue(keyname As String) As String
