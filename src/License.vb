@@ -186,15 +186,15 @@ Friend Class License
     End Function
 
     ''' <summary>
-    ''' A trial extension key holds this device, the iCode and the new end (yyyy-MM-dd), checked as
-    ''' CheckKeyGen checks activation keys. Returns the new end, or "".
+    ''' A trial extension key holds the new end (yyyy-MM-dd), then "|", this device and the iCode,
+    ''' decrypted as CheckKeyGen decrypts activation keys. With the end first, CheckKeyGen refuses it as
+    ''' an activation key. Returns the new end, or "".
     ''' </summary>
     Function LicenseExtendedTo(key As String) As String
         Try
             Dim text = BrettCrypto.Decrypt(key, "YOUR_KEYGEN_KEY")
-            Dim head = MyPasswords.ComputerID() & mOptions.iCode & "|"
-            If Not text.StartsWith(head) Then Return ""
-            Dim newEnd = Date.ParseExact(text.Substring(head.Length), "yyyy-MM-dd", CultureInfo.InvariantCulture)
+            If text.Substring(10) <> "|" & MyPasswords.ComputerID() & mOptions.iCode Then Return ""
+            Dim newEnd = Date.ParseExact(text.Substring(0, 10), "yyyy-MM-dd", CultureInfo.InvariantCulture)
             mRegKey.SetValue(const_TrialEndName, newEnd.ToBinary.ToString)
             Return newEnd.ToString("yyyy-MM-dd")
         Catch ex As Exception

@@ -129,10 +129,14 @@ Friend Class frmActivate
                         ' The event can come from a non-UI thread, so the label update is
                         ' marshalled through Invoke.
                         Me.lbMessage4.Invoke(New MethodInvoker(Sub()
+                                                                   ' Only a received licence is added; any other status
+                                                                   ' is shown as UpdateNetworkStatus shows it.
                                                                    ' This skips the work when the OK network status is
                                                                    ' already shown, so repeated events do not replay
                                                                    ' the sound.
-                                                                   If lbMessage4.Text <> mLicense.NetworkStatus2Text(License.ServerStatus.LicenseOK) Then
+                                                                   If mLicense.NetworkStatus <> License.ServerStatus.LicenseOK Then
+                                                                       UpdateNetworkStatus()
+                                                                   ElseIf lbMessage4.Text <> mLicense.NetworkStatus2Text(License.ServerStatus.LicenseOK) Then
                                                                        IfLicensed()  'auto add license when network license received
                                                                        My.Computer.Audio.PlaySystemSound(System.Media.SystemSounds.Asterisk)
                                                                    End If

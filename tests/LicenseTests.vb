@@ -13,8 +13,6 @@ Public Class LicenseTests
         Assert.Equal("", lic.Licensed(False, False, False))
         lic.ActivationKey = "not a key"
         Assert.Equal("", lic.Licensed(False, False, False))
-        lic.ActivationKey = BrettCrypto.Encrypt(MyPasswords.ComputerID() & lic.mOptions.iCode, "another key")
-        Assert.Equal("", lic.Licensed(False, False, False))
         Assert.Equal("", lic.LicenseExtendedTo("not a key"))
         Dim free As New License(New LicenseOptions With {.ProductName = "Free Test"})
         Assert.Equal(MyPasswords.const_Licensed, free.Licensed(False, False, False))

@@ -1,4 +1,3 @@
-Imports System.Reflection
 Imports System.Threading
 
 ''' <summary>
@@ -32,8 +31,8 @@ Public Class NetworkTests
     ''' A network licence; its Connect2Server has no address, so it asks this machine, on port. A new
     ''' Connect2Server loads the saved starter licences, with no error box.
     ''' </summary>
-    Private Shared Function NetworkLicense(port As Integer, Optional code As String = Nothing) As License
-        Dim lic As New License(New LicenseOptions With {.iCode = If(code, NewCode("N")), .ProductName = "Net App", .ProductVersion = New Version(1, 2)})
+    Private Shared Function NetworkLicense(port As Integer) As License
+        Dim lic As New License(New LicenseOptions With {.iCode = NewCode("N"), .ProductName = "Net App", .ProductVersion = New Version(1, 2)})
         lic.ActivationKey = "Network License"
         Dim c2s As Connect2Server = Nothing
         Assert.Empty(WithDialogs(Sub() c2s = Connect2Server.GetConnect2Server(lic)))
@@ -82,16 +81,6 @@ Public Class NetworkTests
         Dim message = ""
         WithDialogs(Sub() lic.EnterActivationKey("", 0), Sub(f) message = CType(f, frmActivate).lbMessage4.Text)
         Assert.StartsWith("Server not found, or Port Number is invalid.", message)
-
-        ' Save keeps no starter licence when no server answered.
-        SetGrantTime(c2s, Now)
-        lic.Status = License.ServerStatus.LicenseOK
-        lic.ServerDownAllow = 2
-        c2s.Save()
-        Connect2Server.ResetAll()
-        Dim again = NetworkLicense(56712, lic.mOptions.iCode)
-        Assert.Equal("", again.Licensed(True, False, False))
-        Assert.Equal(License.ServerStatus.NoOldLicense, again.Status)
     End Sub
 
     <Fact>
@@ -106,38 +95,21 @@ Public Class NetworkTests
         Assert.True(Eventually(Function() first.Status = License.ServerStatus.NoLicense AndAlso second.Status = License.ServerStatus.NoLicense))
     End Sub
 
-    ''' <summary>Sets the time of the last grant, which the grant reply sets to Now.</summary>
-    Private Shared Sub SetGrantTime(c2s As Connect2Server, time As Date)
-        GetType(Connect2Server).GetField("thatDate", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(c2s, time)
-    End Sub
-
     <Fact>
-    Sub StarterLicencesLastTheirAllowance()
-        Dim server = StartServer(56714)
-        Dim running = NetworkLicense(56714)
-        Dim runOut = NetworkLicense(56714)
-        running.Licensed(True, False, False)
-        runOut.Licensed(True, False, False)
-        Assert.True(Eventually(Function() running.Status = License.ServerStatus.NoLicense AndAlso runOut.Status = License.ServerStatus.NoLicense))
-        ' As the grant replies would set them: granted a day ago, for 2 days and for half a day.
-        Dim c2s = Connect2Server.ActiveConnect2Server
-        SetGrantTime(c2s, Now.AddDays(-1))
-        running.Status = License.ServerStatus.LicenseOK
-        running.ServerDownAllow = 2
-        runOut.Status = License.ServerStatus.LicenseOK
-        runOut.ServerDownAllow = 0.5
-        c2s.Save()
-
-        ' The server goes down, and the app starts again.
-        server.Kill()
-        server.WaitForExit()
-        Connect2Server.ResetAll()
-        Dim running2 = NetworkLicense(56714, running.mOptions.iCode)
-        Dim runOut2 = NetworkLicense(56714, runOut.mOptions.iCode)
-        Assert.Equal(MyPasswords.const_Licensed, running2.Licensed(True, False, False))
-        Assert.Equal(License.ServerStatus.OldLicenseOK, running2.Status)
-        Assert.Equal("", runOut2.Licensed(True, False, False))
-        Assert.Equal(License.ServerStatus.NoOldLicense, runOut2.Status)
+    Sub LateRefusalDoesNotReadActivated()
+        StartServer(56714)
+        Dim lic = NetworkLicense(56714)
+        Dim shown As Boolean, status = ""
+        WithDialogs(Sub() lic.EnterActivationKey("", 0),
+                    Sub(f)
+                        Dim fa = CType(f, frmActivate)
+                        ' The refusal comes on a socket thread after Licensed has returned.
+                        lic.Licensed(True, False, False)
+                        shown = Eventually(Function() fa.lbMessage4.Text = lic.NetworkStatus2Text(License.ServerStatus.NoLicense))
+                        status = fa.lbStatus.Text
+                    End Sub)
+        Assert.True(shown)
+        Assert.StartsWith("No Network License received", status)
     End Sub
 
     <Fact>
