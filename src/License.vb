@@ -27,7 +27,7 @@ Friend Class License
     End Enum
 
     Private Const const_NetworkKey As String = "Network License"
-    Private Const const_KeyName As String = "ActivationKey"
+    Friend Const const_KeyName As String = "ActivationKey"
     Private Const const_TrialStartName As String = "TrialStart"
     Private Const const_TrialEndName As String = "TrialEnd"
 

@@ -288,6 +288,29 @@ Public Class AppsTests
     End Sub
 
     <Fact>
+    Sub ElevateStoresTheUsersKeysForAllUsers()
+        UseVendor()
+        Dim lic = NewLicense("Example Drawing Checker", NewCode("EL"), New Version(1, 2), Sub(o) o.iCode_Version = 2)
+        Dim reg As New LicenseRegKey(lic)
+        reg.regkey_cu.SetValue("ActivationKey", "not a key")
+        ' Closed, as Mono keeps the values of a key while it is open, and reads what the helper
+        ' stores only when the key is opened again.
+        reg.regkey_cu.Close()
+        reg.regkey.Close()
+        Assert.False(lic.ForAllUser)
+
+        ' The arguments as Elevate builds them.
+        Dim list = XProtocol.BrettCrypto.Encrypt(lic.Name & "|" & lic.mOptions.iCodeAndVersion & ";", MyPasswords.const_Password)
+        Dim helper = Process.Start("mono", String.Format("""{0}"" ""4.3"" Elevate  ""{1}"" ""{2}""",
+            RepoPath("stubs", "LicenseForApps", "bin", "Debug", "net48", "License For Apps.exe"), list, MyPasswords.GetLicenseMYFilePath(Nothing)))
+        helper.WaitForExit()
+        Assert.Equal(0, helper.ExitCode)
+        lic.ReInitElevatedLicense()
+        Assert.Equal("not a key", New LicenseRegKey(lic).GetValue("ActivationKey", False))
+        Assert.True(lic.ForAllUser)
+    End Sub
+
+    <Fact>
     Sub DeactivateRemovesTheStoredKey()
         UseVendor()
         Dim lic = NewLicense("Example Drawing Checker", NewCode("DA"), New Version(1, 2))
