@@ -23,11 +23,14 @@ Friend Class InstalledApp
                             Dim publisher As String = entry.GetValue("Publisher", "")
                             Dim name As String = entry.GetValue("DisplayName", "")
                             If name = "" OrElse Not publisher.ToLower Like wildcard Then Continue For
-                            mCollection.Add(New InstalledApp With {
-                                .Name = name,
-                                .CurrentVersion = entry.GetValue("DisplayVersion", ""),
-                                .InstallationFolder = entry.GetValue("InstallLocation", ""),
-                                .iCode_Version = CInt(entry.GetValue("VersionMajor", 0))})
+                            Dim app As New InstalledApp
+                            With app
+                                .Name = name
+                                .CurrentVersion = entry.GetValue("DisplayVersion", "")
+                                .InstallationFolder = entry.GetValue("InstallLocation", "")
+                                .iCode_Version = CInt(entry.GetValue("VersionMajor", 0))
+                            End With
+                            mCollection.Add(app)
                         End Using
                     Next
                 End Using

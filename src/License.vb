@@ -72,7 +72,9 @@ Friend Class License
 
     ''' <summary>The licences of a License MY, keyed by iCode.</summary>
     Shared Function LicenseCollection(mLicense_MY As Object) As Collection
-        Return CollectionFor(If(MyPasswords.Get_const_Password_WithoutSwitch(mLicense_MY), MyPasswords.const_Password))
+        Dim pass = MyPasswords.Get_const_Password_WithoutSwitch(mLicense_MY)
+        If pass Is Nothing Then pass = MyPasswords.const_Password
+        Return CollectionFor(pass)
     End Function
 
     Private Shared Function CollectionFor(pass As String) As Collection
@@ -127,7 +129,8 @@ Friend Class License
 
     Sub ReInitElevatedLicense()
         mRegKey = New LicenseRegKey(Me)
-        mActivationKey = If(RegValue(const_KeyName), "")
+        mActivationKey = RegValue(const_KeyName)
+        If mActivationKey Is Nothing Then mActivationKey = ""
     End Sub
 
     Private Function RegValue(keyname As String) As String
@@ -215,7 +218,8 @@ Friend Class License
 
     ''' <summary>The user's text for a status; the current one when none is given.</summary>
     Function NetworkStatus2Text(Optional status As ServerStatus? = Nothing) As String
-        Select Case If(status, Me.Status)
+        If Not status.HasValue Then status = Me.Status
+        Select Case status.Value
             Case ServerStatus.NotYetInit
                 Return "Waiting for the license server."
             Case ServerStatus.LicenseOK
@@ -242,15 +246,20 @@ Friend Class License
     End Sub
 
     Sub EnterActivationKey(LApp As LicenseManagerApp, key As String, hwnd As Long)
-        Using f As New frmActivate With {.LApp = LApp, .mLicense = Me}
+        Using f As New frmActivate
+            f.LApp = LApp
+            f.mLicense = Me
             If key <> "" Then f.txAK.Text = key
-            If hwnd = 0 Then f.ShowDialog() Else f.ShowDialog(New HwndOwner With {.hwnd = New IntPtr(hwnd)})
+            If hwnd = 0 Then f.ShowDialog() Else f.ShowDialog(New HwndOwner(hwnd))
         End Using
     End Sub
 
     Private Class HwndOwner
         Implements IWin32Window
-        Public hwnd As IntPtr
+        Private hwnd As IntPtr
+        Sub New(hwnd As Long)
+            Me.hwnd = New IntPtr(hwnd)
+        End Sub
         ReadOnly Property Handle As IntPtr Implements IWin32Window.Handle
             Get
                 Return hwnd
@@ -275,21 +284,24 @@ Friend Class License
     ''' fromMapDone is True when the apps dialog asks; then no event is raised.
     ''' </summary>
     Shared Sub MapWithLicenseManagerApps2(fromMapDone As Boolean)
-        Dim apps = If(LicenseManagerApp.mCollection, New List(Of LicenseManagerApp))
+        Dim apps As New List(Of LicenseManagerApp)
+        If LicenseManagerApp.mCollection IsNot Nothing Then apps = LicenseManagerApp.mCollection
+        Dim bundles As New List(Of AppBundle)
+        If AppBundle.Collection IsNot Nothing Then bundles = AppBundle.Collection
         For Each app In apps
-            Dim lic = BestMatch(app.Name, mCollection.Cast(Of License), Function(l) l.Name)
+            Dim lic As License = BestMatch(app.Name, mCollection)
             If lic IsNot Nothing Then
                 app.AssocLicense = lic
                 If Not lic.mOptions.AssocLicenseManagerApp.Contains(app) Then lic.mOptions.AssocLicenseManagerApp.Add(app)
             End If
         Next
-        For Each bundle In If(AppBundle.Collection, New List(Of AppBundle))
-            Dim lic = BestMatch(bundle.AppName, mCollection.Cast(Of License), Function(l) l.Name)
+        For Each bundle In bundles
+            Dim lic As License = BestMatch(bundle.AppName, mCollection)
             If lic IsNot Nothing Then
                 lic.mOptions.AssocBundle = bundle
                 bundle.AssocLicense = lic
             End If
-            Dim app = BestMatch(bundle.AppName, apps, Function(a) a.Name)
+            Dim app As LicenseManagerApp = BestMatch(bundle.AppName, apps)
             If app IsNot Nothing Then
                 app.AssocBundle = bundle
                 bundle.AssocLicenseManagerApp = app
@@ -298,15 +310,15 @@ Friend Class License
         If Not fromMapDone Then RaiseEvent MapWithLicenseManagerAppsDone2(True)
     End Sub
 
-    ''' <summary>The item whose name matches best, at 80 or more as MapWithInstalledApps asks.</summary>
-    Private Shared Function BestMatch(Of T As Class)(name As String, items As IEnumerable(Of T), getName As Func(Of T, String)) As T
-        Dim best As T = Nothing
-        Dim bestScore As Double
+    ''' <summary>The licence or app whose Name matches best, at 80 or more as MapWithInstalledApps asks.</summary>
+    Private Shared Function BestMatch(name As String, items As IEnumerable) As Object
+        Dim maxMatch As Double = -1
+        Dim best As Object = Nothing
         For Each item In items
-            Dim match = MatchTexts(name, getName(item), False, {MatchAppsNameShouldOmitThisText})
-            If match >= 80 AndAlso (best Is Nothing OrElse match > bestScore) Then
+            Dim match As Double = MatchTexts(name, item.Name, False, {MatchAppsNameShouldOmitThisText})
+            If match >= 80 AndAlso match > maxMatch Then
+                maxMatch = match
                 best = item
-                bestScore = match
             End If
         Next
         Return best

@@ -1,5 +1,5 @@
 Imports System.IO
-Imports System.Xml.Linq
+Imports System.Xml
 
 Namespace AlviRio
 ''' <summary>
@@ -18,9 +18,13 @@ Friend Class LicenseConfig
 
     ''' <summary>One config for each License MY; Nothing is the current one.</summary>
     Shared Function GetConfig(mLicense_MY As Object) As LicenseConfig
-        Dim key As Object = If(mLicense_MY, If(MyPasswords.mLicense_MY, "Default"))
+        Dim key As Object = mLicense_MY
+        If key Is Nothing Then key = MyPasswords.mLicense_MY
+        If key Is Nothing Then key = "Default"
         If Not mConfigs.ContainsKey(key) Then
-            mConfigs.Add(key, New LicenseConfig With {.mPath = MyPasswords.LicenseConfigPath})
+            Dim config As New LicenseConfig
+            config.mPath = MyPasswords.LicenseConfigPath
+            mConfigs.Add(key, config)
         End If
         mConfigs(key).pReadSettings(False)
         Return mConfigs(key)
@@ -31,12 +35,14 @@ Friend Class LicenseConfig
         mRead = True
         If Not File.Exists(mPath) Then Exit Sub
         Try
-            Dim x = XElement.Load(mPath)
-            Config_ServerAddress = x.@ServerAddress
-            Config_PortNumber = x.@PortNumber
-            Config_starter_licenses = x.@StarterLicenses
-            NoNotification1 = CBool(x.@NoNotification)
-            AllAppsDownloadMinInterval = TimeSpan.Parse(x.@AllAppsDownloadMinInterval)
+            Using reader As XmlReader = XmlReader.Create(mPath)
+                reader.MoveToContent()
+                Config_ServerAddress = reader.GetAttribute("ServerAddress")
+                Config_PortNumber = reader.GetAttribute("PortNumber")
+                Config_starter_licenses = reader.GetAttribute("StarterLicenses")
+                NoNotification1 = CBool(reader.GetAttribute("NoNotification"))
+                AllAppsDownloadMinInterval = TimeSpan.Parse(reader.GetAttribute("AllAppsDownloadMinInterval"))
+            End Using
         Catch ex As Exception
         End Try
     End Sub
@@ -44,10 +50,15 @@ Friend Class LicenseConfig
     Sub Config_Save()
         Try
             Directory.CreateDirectory(Path.GetDirectoryName(mPath))
-            Dim x = <LicenseConfig ServerAddress=<%= Config_ServerAddress %> PortNumber=<%= Config_PortNumber %>
-                        StarterLicenses=<%= Config_starter_licenses %> NoNotification=<%= NoNotification1.ToString %>
-                        AllAppsDownloadMinInterval=<%= AllAppsDownloadMinInterval.ToString %>/>
-            x.Save(mPath)
+            Using writer As XmlWriter = XmlWriter.Create(mPath)
+                writer.WriteStartElement("LicenseConfig")
+                writer.WriteAttributeString("ServerAddress", Config_ServerAddress)
+                writer.WriteAttributeString("PortNumber", Config_PortNumber)
+                writer.WriteAttributeString("StarterLicenses", Config_starter_licenses)
+                writer.WriteAttributeString("NoNotification", NoNotification1.ToString)
+                writer.WriteAttributeString("AllAppsDownloadMinInterval", AllAppsDownloadMinInterval.ToString)
+                writer.WriteEndElement()
+            End Using
         Catch ex As Exception
             MessageBoxShow("Can't save the license settings: " & ex.Message, Nothing)
         End Try
