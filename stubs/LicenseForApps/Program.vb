@@ -18,7 +18,7 @@ Module Program
             With options
                 .ProductName = entry.Substring(0, entry.LastIndexOf("|"))
                 .iCode = code(0)
-                .iCode_Version = Val(code.Last)
+                If code.Length > 1 Then .iCode_Version = CInt(code(1))
             End With
             Call New LicenseRegKey(New License(options)).ElevateValue(License.const_KeyName)
         Next
