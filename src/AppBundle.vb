@@ -55,6 +55,7 @@ Class AppBundle
 
     Private Shared Function mProgramFilePath(Optional x86 As Boolean = False) As String
         Dim pf As String = System.Environment.GetFolderPath(System.Environment.SpecialFolder.ProgramFiles)
+        If x86 Then pf = System.Environment.GetFolderPath(System.Environment.SpecialFolder.ProgramFilesX86)
         If pf Like "*(x86)" Then
             If x86 Then
             Else
@@ -247,9 +248,11 @@ Class AppBundle
         Dim b64Req As Boolean = os Like "*64*"
 
         If (x64 And b64Req) Or ((Not x64) And b32Req) Then
-            If platform.ToLower() Like "*autocad*" Then
-                Dim m As Double = Val(seriesmin.Substring(1))
-                Dim M2 As Double = Val(seriesmax.Substring(1))
+            If platform = "" OrElse platform.ToLower() Like "*autocad*" Then
+                Dim m As Double = 0
+                Dim M2 As Double = Double.MaxValue
+                If seriesmin <> "" Then m = Val(seriesmin.Substring(1))
+                If seriesmax <> "" Then M2 = Val(seriesmax.Substring(1))
                 If AcadVer = 0 Then Return True
 
                 Return AcadVer >= m And AcadVer <= M2
@@ -300,7 +303,7 @@ Class AppBundle
                 If q.UpgradeCode = "" Then Continue For
                 .Append("   <App>")
                 .Append("   <id>appstore.exchange.autodesk.com:" + q.UpgradeCode + "</id>")
-                .Append("   <version>" + q.ProductCode + "</version>")
+                .Append("   <version>" + q.AppVersion + "</version>")
                 .Append("   </App>")
             Next
             .Append("</Apps>")
@@ -361,11 +364,11 @@ Class AppBundle
                             Select Case xmlR.Name.ToLower
                                 Case "id" ' appstore.exchange.autodesk.com:{0001b6b7-... }
                                     Try
-                                        Dim s = xmlR.ReadElementContentAsString
+                                        Dim s = xmlR.ReadString
                                         s = s.Substring(s.IndexOf(":") + 1)
                                         s = s.ToLower
                                         For Each b In Collection
-                                            If b.UpgradeCode.ToLower = s Then
+                                            If LCase(b.UpgradeCode) = s Then
                                                 band = b
                                                 Exit For
                                             End If
@@ -377,7 +380,7 @@ Class AppBundle
                                 Case "version" ' "1.0.0"
                                 Case "updatestatus" ' "status for version 1.0.0 not found in feed"
                                     If Not band Is Nothing Then
-                                        Dim s = xmlR.ReadElementContentAsString.ToLower
+                                        Dim s = xmlR.ReadString.ToLower
                                         If s Like "*not found*" Then
                                             band.Status = 5
                                         ElseIf s Like "client has current version*" Then
@@ -393,7 +396,7 @@ Class AppBundle
                                 Case "via" '"https://.../apps/detail/{ddfeafa9-dc0f-4a1b-bfc0-2e06f2e65e60}"
                                     If Not band Is Nothing Then
                                         If band.Status = 3 OrElse band.Status = 2 Then
-                                            band.AppStoreWebPage = xmlR.ReadElementContentAsString
+                                            band.AppStoreWebPage = xmlR.ReadString
 
                                         End If
                                     End If

@@ -41,7 +41,7 @@ Class CommonStrings
 
         For Each ign In ignoretexts
             If ign <> "" Then
-                ign = ign.ToLower()
+                If Not casesensitive Then ign = ign.ToLower()
                 shortertext = Replace(shortertext, ign, "", 1, 1)
                 longertext = Replace(longertext, ign, "", 1, 1)
             End If
@@ -97,9 +97,8 @@ Class CommonStrings
                             spe += 1
                             lpe += 1
                             If spe >= shortertext.Length OrElse Not lpe < longertext.Length Then Exit Do
-                            ch = shortertext.Substring(spe, 1)
                             ch2 = longertext.Substring(lpe, 1)
-                            If ch <> ch2 Then Exit Do
+                            If shortertext.Substring(spe, 1) <> ch2 Then Exit Do
 
                         Loop
 

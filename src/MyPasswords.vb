@@ -198,9 +198,8 @@ Class MyPasswords
 
                 End Try
                 If mAllAppTxtDownloadLink <> "" Then
-                    mAllAppTxtDownloadLink = mAllAppTxtDownloadLink.ToLower
-                    mAllAppTxtDownloadLink = mAllAppTxtDownloadLink.Replace("%appdata%", System.Environment.GetFolderPath(System.Environment.SpecialFolder.ApplicationData))
-                    mAllAppTxtDownloadLink = mAllAppTxtDownloadLink.Replace("%programdata%", System.Environment.GetFolderPath(System.Environment.SpecialFolder.CommonApplicationData))
+                    mAllAppTxtDownloadLink = Replace(mAllAppTxtDownloadLink, "%appdata%", System.Environment.GetFolderPath(System.Environment.SpecialFolder.ApplicationData), , , CompareMethod.Text)
+                    mAllAppTxtDownloadLink = Replace(mAllAppTxtDownloadLink, "%programdata%", System.Environment.GetFolderPath(System.Environment.SpecialFolder.CommonApplicationData), , , CompareMethod.Text)
                 End If
 
             Catch ex As Exception
@@ -407,7 +406,7 @@ Class MyPasswords
         Dim notframeworkString As Boolean = Not RuntimeInformation.FrameworkDescription.StartsWith(".NET Framework")
 
         p = lb.Text.IndexOf(s2)
-        If notframeworkString And lb.Text.StartsWith("FENROTOR") And lb.Text.IndexOf(vbCrLf) Then
+        If notframeworkString And lb.Text.StartsWith("FENROTOR") And lb.Text.Contains(vbCrLf) Then
             p -= 2
         End If
         If Not p < 0 Then
@@ -415,7 +414,7 @@ Class MyPasswords
         End If
 
         p = lb.Text.IndexOf(" " & w2 & " ")
-        If notframeworkString And lb.Text.StartsWith("FENROTOR") And lb.Text.IndexOf(vbCrLf) Then
+        If notframeworkString And lb.Text.StartsWith("FENROTOR") And lb.Text.Contains(vbCrLf) Then
             p -= 1
         End If
         If Not p < 0 Then
@@ -423,7 +422,7 @@ Class MyPasswords
         End If
 
         p = lb.Text.IndexOf(w3)
-        If notframeworkString And lb.Text.StartsWith("FENROTOR") And lb.Text.IndexOf(vbCrLf) Then
+        If notframeworkString And lb.Text.StartsWith("FENROTOR") And lb.Text.Contains(vbCrLf) Then
             p -= 1
         End If
         If Not p < 0 Then

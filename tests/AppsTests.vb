@@ -136,11 +136,11 @@ Public Class AppsTests
 
     ''' <summary>A bundle folder with its PackageContents.xml; the OS is this machine's unless given.</summary>
     Private Shared Function MakeBundle(folder As String, name As String, company As String, seriesMin As String, seriesMax As String,
-                                       Optional os As String = Nothing, Optional upgradeCode As String = "", Optional productCode As String = "") As String
+                                       Optional os As String = Nothing, Optional upgradeCode As String = "", Optional appVersion As String = "1.2.0") As String
         Dim bundle = Path.Combine(folder, name.Replace(" ", "") & ".bundle")
         Directory.CreateDirectory(bundle)
         os = If(os, If(Environment.Is64BitOperatingSystem, "Win64", "Win32"))
-        Dim xml = <ApplicationPackage SchemaVersion="1.0" Name=<%= name %> AppVersion="1.2.0" ProductCode=<%= productCode %> UpgradeCode=<%= upgradeCode %>>
+        Dim xml = <ApplicationPackage SchemaVersion="1.0" Name=<%= name %> AppVersion=<%= appVersion %> ProductCode="{0D6E7A15-33C2-4A8B-9F00-5B7E2C1D4E66}" UpgradeCode=<%= upgradeCode %>>
                       <CompanyDetails Name=<%= company %> Email="licences@vendor.example"/>
                       <Components Description="Main">
                           <RuntimeRequirements OS=<%= os %> Platform="AutoCAD*" SeriesMin=<%= seriesMin %> SeriesMax=<%= seriesMax %>/>
@@ -181,6 +181,10 @@ Public Class AppsTests
             ' With no AutoCAD version known, every series fits.
             AppBundle.AcadVer = 0
             Assert.Equal({"Example Drawing Checker", "Example Old App"}, names("*example vendor*"))
+            ' A bundle without SeriesMax fits every later series.
+            MakeBundle(folder, "Example Open App", "Example Vendor Ltd", "R24.0", Nothing)
+            AppBundle.AcadVer = 30
+            Assert.Equal({"Example Open App"}, names("*example vendor*"))
         Finally
             Directory.Delete(folder, True)
         End Try
@@ -210,15 +214,17 @@ Public Class AppsTests
         Dim store = StartAppStore(port)
         Try
             MakeBundle(folder, "Current", "Example Vendor", "R24.0", "R24.3", , catalogue(0)(0).ToLower, catalogue(0)(1))
-            MakeBundle(folder, "Outdated", "Example Vendor", "R24.0", "R24.3", , catalogue(1)(0), "{" & Guid.NewGuid.ToString.ToUpper & "}")
-            MakeBundle(folder, "Unknown", "Example Vendor", "R24.0", "R24.3", , "{" & Guid.NewGuid.ToString.ToUpper & "}", "{" & Guid.NewGuid.ToString.ToUpper & "}")
+            MakeBundle(folder, "Outdated", "Example Vendor", "R24.0", "R24.3", , catalogue(1)(0))
+            MakeBundle(folder, "Unknown", "Example Vendor", "R24.0", "R24.3", , "{" & Guid.NewGuid.ToString.ToUpper & "}")
             AppBundle.AcadVer = 0
             AppBundle.ClearCollection()
             AppBundle.InitFolder(folder)
+            ' The store's answer has no whitespace, and its last App, the current one, has a page.
+            AppBundle.Collection.Sort(Function(a, b) String.Compare(b.AppName, a.AppName))
             Dim bundle = Function(name As String) AppBundle.Collection.Single(Function(b) b.AppName = name)
 
             WebRequest.DefaultWebProxy = New WebProxy("http://127.0.0.1:" & port)
-            AppBundle.GetUpdateInfo()
+            Assert.True(Threading.Tasks.Task.Run(AddressOf AppBundle.GetUpdateInfo).Wait(15000))
             Assert.Equal(2, bundle("Current").Status)
             Assert.Equal(catalogue(0)(2), bundle("Current").AppStoreWebPage)
             Assert.Equal(3, bundle("Outdated").Status)

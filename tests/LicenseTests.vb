@@ -125,6 +125,9 @@ Public Class LicenseTests
         Assert.Equal(0, MatchTexts("abc", "xyz", False))
         Assert.Equal(0, MatchTexts(Nothing, "xyz", False))
         Assert.Equal(100, MatchTexts("FENROTOR Layers", "Layers", False, "FENROTOR "))
+        Assert.Equal(100, MatchTexts("FENROTOR Layers", "Layers", True, "FENROTOR "))
+        ' A short partial match does not stop a later run in the window from being found.
+        Assert.InRange(MatchTexts("abxabcd", "abyabcd", True), 57, 58)
     End Sub
 
     <Fact>

@@ -1,8 +1,9 @@
 ' Stand-in for the Autodesk app store's update service, which AppBundle.GetUpdateInfo posts to at
 ' http://apps.autodesk.com/apps/v1/updates. The library reaches it through http_proxy, so the
 ' request line carries the absolute URL. For each App of the request it looks the upgrade code up in
-' catalogue.txt beside this program (upgrade code, current product code, app page; tab-separated)
-' and answers as the store does: not found in feed, client has current version, or update available.
+' catalogue.txt beside this program (upgrade code, current version, app page; tab-separated)
+' and answers as the store does, with no whitespace between elements: not found in feed, client has
+' current version, or update available.
 ' Usage: mono AppStore.exe PORT
 Module Program
     Private Const IdPrefix As String = "appstore.exchange.autodesk.com:"
@@ -52,13 +53,13 @@ Module Program
         Dim reply As New XElement("Response", New XElement("Apps",
             From app In XElement.Parse(Encoding.UTF8.GetString(body, 0, read)).Descendants("App")
             Select Answer(app.Element("id").Value, app.Element("version").Value, catalogue)))
-        Dim xml = Encoding.UTF8.GetBytes("<?xml version=""1.0"" encoding=""UTF-8""?>" & vbCrLf & reply.ToString())
+        Dim xml = Encoding.UTF8.GetBytes("<?xml version=""1.0"" encoding=""UTF-8""?>" & reply.ToString(SaveOptions.DisableFormatting))
         Send(stream, "HTTP/1.1 200 OK" & vbCrLf & "Content-Type: application/xml; charset=UTF-8" & vbCrLf &
              "Content-Length: " & xml.Length & vbCrLf & "Connection: close" & vbCrLf & vbCrLf)
         stream.Write(xml, 0, xml.Length)
     End Sub
 
-    ''' <summary>One App of the answer; ToString writes each element on its own line.</summary>
+    ''' <summary>One App of the answer.</summary>
     Private Function Answer(id As String, version As String, catalogue As List(Of String())) As XElement
         Dim upgradeCode = id.Substring(id.IndexOf(":") + 1)
         Dim entry = catalogue.FirstOrDefault(Function(f) f(0).Equals(upgradeCode, StringComparison.OrdinalIgnoreCase))
