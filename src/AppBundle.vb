@@ -57,8 +57,7 @@ Class AppBundle
         Dim pf As String = System.Environment.GetFolderPath(System.Environment.SpecialFolder.ProgramFiles)
         If x86 Then pf = System.Environment.GetFolderPath(System.Environment.SpecialFolder.ProgramFilesX86)
         If pf Like "*(x86)" Then
-            If x86 Then
-            Else
+            If Not x86 Then
                 pf = pf.Substring(0, pf.Length - " (x86)".Length)
             End If
         End If
@@ -107,10 +106,10 @@ Class AppBundle
     Public Property AppVersion As String
     Public Property AppStoreWebPage As String
 
-        Public Property Status as Byte       '0. setup? probably never shows. 1. no version nor updates 2. current version 3. update available 4. no conection 5. not found
+    Public Property Status As Byte       '0. setup? probably never shows. 1. no version nor updates 2. current version 3. update available 4. no conection 5. not found
     Public Sub ClearAppStoreInfo()
         AppStoreWebPage = Nothing
-            Status = 0
+        Status = LicenseManagerApp.UpdateStatus.None
     End Sub
 
     Private mName As String
@@ -145,7 +144,6 @@ Class AppBundle
             Catch ex As Exception
 
             End Try
-        Else
         End If
 
     End Sub
@@ -162,8 +160,7 @@ Class AppBundle
                         UpgradeCode = readerGetAttributeInCaseSensitive(reader, "upgradecode")
                         AppVersion = readerGetAttributeInCaseSensitive(reader, "appversion")
                     ElseIf (reader.Name.ToLower() = "companydetails") Then
-                        Dim n = readerGetAttributeInCaseSensitive(reader, "name")
-                        n = n.ToLower()
+                        Dim n = readerGetAttributeInCaseSensitive(reader, "name").ToLower()
                         If (Not mCompanyWildCard = "" AndAlso Not n Like mCompanyWildCard) Then
                             '
                             ' either whole package - all reading and assume that manufacturer is the same
@@ -172,12 +169,10 @@ Class AppBundle
                             ' Return = ignore whole package
                             ' Continue for = ignore just this component description
                             Return
-                        Else
-
                         End If
 
                     ElseIf (reader.Name.ToLower() = "components") Then
-                        If ParseComponents(reader) = True Then Return
+                        If ParseComponents(reader) Then Return
                     End If
                 End If
             End While
@@ -207,7 +202,7 @@ Class AppBundle
         ' return = check application name and version
         ' returns true if version is needed to be done. So if returns false - then this function 
         ' checks all : bindings and also whether the name and version check is needed.
-        Dim mVersionControlRequired As Boolean = False
+        Dim versionControlRequired As Boolean = False
         Dim description As String = reader("Description")
         While reader.Read()
             If (reader.IsStartElement()) Then
@@ -217,10 +212,10 @@ Class AppBundle
                         Dim seriesmin = readerGetAttributeInCaseSensitive(reader, "SeriesMin")
                         Dim seriesmax = readerGetAttributeInCaseSensitive(reader, "SeriesMax")
                         Dim platform = readerGetAttributeInCaseSensitive(reader, "platform")
-                        mVersionControlRequired = checkCompatible(os, platform, seriesmin, seriesmax)
+                        versionControlRequired = checkCompatible(os, platform, seriesmin, seriesmax)
 
                     Case ("componententry")
-                        If (mVersionControlRequired = True) Then
+                        If versionControlRequired Then
 
                             Dim mname = readerGetAttributeInCaseSensitive(reader, "ModuleName")
 
@@ -249,13 +244,13 @@ Class AppBundle
 
         If (x64 And b64Req) Or ((Not x64) And b32Req) Then
             If platform = "" OrElse platform.ToLower() Like "*autocad*" Then
-                Dim m As Double = 0
-                Dim M2 As Double = Double.MaxValue
-                If seriesmin <> "" Then m = Val(seriesmin.Substring(1))
-                If seriesmax <> "" Then M2 = Val(seriesmax.Substring(1))
+                Dim minSeries As Double = 0
+                Dim maxSeries As Double = Double.MaxValue
+                If seriesmin <> "" Then minSeries = Val(seriesmin.Substring(1))
+                If seriesmax <> "" Then maxSeries = Val(seriesmax.Substring(1))
                 If AcadVer = 0 Then Return True
 
-                Return AcadVer >= m And AcadVer <= M2
+                Return AcadVer >= minSeries And AcadVer <= maxSeries
 
             End If
         End If
@@ -309,7 +304,7 @@ Class AppBundle
             .Append("</Apps>")
             .Append("</Request>")
         End With
-        Dim pagedata2 As Byte() = System.Text.UTF8Encoding.UTF8.GetBytes(pagedata.ToString())
+        Dim pagebytes As Byte() = System.Text.UTF8Encoding.UTF8.GetBytes(pagedata.ToString())
 
         Dim targeturi As New Uri("http://apps.autodesk.com/apps/v1/updates")
         Dim request As HttpWebRequest = TryCast(WebRequest.Create(targeturi), HttpWebRequest)
@@ -317,17 +312,16 @@ Class AppBundle
             .Method = "POST"
             .ContentType = "application/xml;charset=UTF-8"
             .Timeout = 10000
-            .ContentLength = pagedata2.Length
+            .ContentLength = pagebytes.Length
         End With
 
         Dim outstream As Stream = Nothing
         Try
             outstream = request.GetRequestStream()
-            outstream.Write(pagedata2, 0, pagedata2.Length)
+            outstream.Write(pagebytes, 0, pagebytes.Length)
         Catch ex As Exception
             For Each q In Collection
-                q.Status = 4
-
+                q.Status = LicenseManagerApp.UpdateStatus.CantConnect
             Next
             Return
         Finally
@@ -345,7 +339,7 @@ Class AppBundle
             ParseRespond(xmlR)
         Catch ex As Exception
             For Each q In Collection
-                q.Status = 4
+                q.Status = LicenseManagerApp.UpdateStatus.CantConnect
             Next
             Return
         Finally
@@ -356,7 +350,7 @@ Class AppBundle
         While xmlR.Read
             If xmlR.NodeType = XmlNodeType.Element Then
                 If xmlR.Name = "App" Then
-                    Dim band As AppBundle = Nothing
+                    Dim bundle As AppBundle = Nothing
 
                     Do
                         xmlR.Read()
@@ -369,7 +363,7 @@ Class AppBundle
                                         s = s.ToLower
                                         For Each b In Collection
                                             If LCase(b.UpgradeCode) = s Then
-                                                band = b
+                                                bundle = b
                                                 Exit For
                                             End If
                                         Next
@@ -379,24 +373,24 @@ Class AppBundle
 
                                 Case "version" ' "1.0.0"
                                 Case "updatestatus" ' "status for version 1.0.0 not found in feed"
-                                    If Not band Is Nothing Then
+                                    If Not bundle Is Nothing Then
                                         Dim s = xmlR.ReadString.ToLower
                                         If s Like "*not found*" Then
-                                            band.Status = 5
+                                            bundle.Status = LicenseManagerApp.UpdateStatus.NotOnStore
                                         ElseIf s Like "client has current version*" Then
-                                            band.Status = 2
+                                            bundle.Status = LicenseManagerApp.UpdateStatus.UpToDate
                                         ElseIf s Like "update available*" Then
-                                            band.Status = 3
+                                            bundle.Status = LicenseManagerApp.UpdateStatus.UpdateAvailable
                                         ElseIf s Like "no version nor update*" Then
-                                            band.Status = 1
+                                            bundle.Status = LicenseManagerApp.UpdateStatus.Unknown
                                         End If
                                     End If
                                 Case "updateavailable" ' "false"
                                 Case "updatedate" '"Sun, 08 Sep 2013 15:30:00 GMT"
                                 Case "via" '"https://.../apps/detail/{ddfeafa9-dc0f-4a1b-bfc0-2e06f2e65e60}"
-                                    If Not band Is Nothing Then
-                                        If band.Status = 3 OrElse band.Status = 2 Then
-                                            band.AppStoreWebPage = xmlR.ReadString
+                                    If Not bundle Is Nothing Then
+                                        If bundle.Status = LicenseManagerApp.UpdateStatus.UpdateAvailable OrElse bundle.Status = LicenseManagerApp.UpdateStatus.UpToDate Then
+                                            bundle.AppStoreWebPage = xmlR.ReadString
 
                                         End If
                                     End If
