@@ -23,7 +23,6 @@ Class CommonStrings
 
         If shortertext Is Nothing OrElse longertext Is Nothing Then Return 0
 
-        Dim value As Double
         'this was edited to make the result symetric
         If longertext.Length < shortertext.Length Then
             Dim r As String = shortertext
@@ -53,18 +52,12 @@ Class CommonStrings
         Dim values As New List(Of Double)
         'let try different starting positions
         For o = 0 To 7
-            value = MatchTexts1(shortertext, longertext, o)
-            values.Add(value)
+            values.Add(MatchTexts1(shortertext, longertext, o))
         Next
         values.Sort()
-        value = values.Last
-        Return value * 100
+        Return values.Last * 100
     End Function
     Private Shared Function MatchTexts1(shortertext As String, longertext As String, offset As Integer) As Double
-        Dim value As Double
-        Dim starts As New List(Of Integer)
-        Dim subtexts As New List(Of String)
-
         Dim sp As Integer = 0
         Dim lp As Integer = 0
         Dim lhp As Integer = 0
@@ -81,7 +74,6 @@ Class CommonStrings
         Do While (sp < shortertext.Length)
             ch = shortertext.Substring(sp, 1)
             Dim ch2 As String
-            Dim mt As Boolean = False
             'loop until we find a match or we reach the window position for match of first character
             If Not lp < longertext.Length Then Exit Do
             For lhp = lp To lp + offset
@@ -119,9 +111,7 @@ Class CommonStrings
             'start char beyond window, means no match. Check the following letters in shorter text. 
             sp += 1
         Loop
-        value = score / longertext.Length
-
-        Return value
+        Return score / longertext.Length
     End Function
 End Class
 End Namespace
