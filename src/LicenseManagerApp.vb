@@ -62,7 +62,7 @@ Class LicenseManagerApp
 
     Function iCode_Version() As Integer
         ' Returns 0 when no installed app was matched.
-        If MatchedInstalledApp IsNot Nothing Then Return CInt(MatchedInstalledApp.iCode_Version)
+        If MatchedInstalledApp IsNot Nothing Then Return MatchedInstalledApp.iCode_Version
 
         Return 0
     End Function
@@ -87,8 +87,8 @@ Class LicenseManagerApp
     Private Shared mdestfile As String
 
     REM EXPAND DICT 20190305
-    Private Shared mLastestDownloadTimes As New Dictionary(Of String, Date)
-    Private Shared mLastestDownloadTime1 As Date
+    Private Shared mLatestDownloadTimes As New Dictionary(Of String, Date)
+    Private Shared mLatestDownloadTime As Date
 
     ''' <summary>
     ''' Copies this password's entries from the dictionaries into the shared single-value fields. A
@@ -100,7 +100,7 @@ Class LicenseManagerApp
         If mErrors.ContainsKey(const_Password) Then mError = mErrors.Item(const_Password) Else mError = Nothing
         If mIsGeneratings.ContainsKey(const_Password) Then IsGenerating = mIsGeneratings.Item(const_Password) Else IsGenerating = False
         If mdestfiles.ContainsKey(const_Password) Then mdestfile = mdestfiles.Item(const_Password) Else mdestfile = ""
-        If mLastestDownloadTimes.ContainsKey(const_Password) Then mLastestDownloadTime1 = mLastestDownloadTimes.Item(const_Password) Else mLastestDownloadTime1 = Nothing
+        If mLatestDownloadTimes.ContainsKey(const_Password) Then mLatestDownloadTime = mLatestDownloadTimes.Item(const_Password) Else mLatestDownloadTime = Nothing
 
     End Sub
 
@@ -124,7 +124,7 @@ Class LicenseManagerApp
         End If
     End Sub
 
-    Public Shared Sub Generate(Optional RunAsync As Boolean = False, Optional ForceRefesh As Boolean = False)
+    Public Shared Sub Generate(Optional RunAsync As Boolean = False, Optional ForceRefresh As Boolean = False)
         If IsGenerating Then Exit Sub
         If mErrors.Keys.Contains(const_Password) Then mError = mErrors.Item(const_Password)
 
@@ -143,7 +143,7 @@ Class LicenseManagerApp
         ' The subtraction gives a TimeSpan. With the interval at 10 minutes and the last download
         ' 3 minutes ago, the existing list is reused. An unset time (Date.MinValue) always yields
         ' a gap large enough to download.
-        If Not ForceRefesh AndAlso Now - mLastestDownloadTime1 < licconfig.AllAppsDownloadMinInterval Then
+        If Not ForceRefresh AndAlso Now - mLatestDownloadTime < licconfig.AllAppsDownloadMinInterval Then
             'Just take the existing LicenseManagerApps to process... .
             Debug.WriteLine("Downloaded. Just take the existing LicenseManagerApps to process ... ")
             RaiseEvent GenerateDone()
@@ -154,8 +154,8 @@ Class LicenseManagerApp
         REM EXPAND DICT 20190305
         mErrors.Item(const_Password) = mError
         REM EXPAND DICT 20190305
-        mLastestDownloadTime1 = Now
-        mLastestDownloadTimes.Item(const_Password) = mLastestDownloadTime1
+        mLatestDownloadTime = Now
+        mLatestDownloadTimes.Item(const_Password) = mLatestDownloadTime
 
 
         IsGenerating = True
@@ -386,9 +386,8 @@ Class LicenseManagerApp
                              End Function)
         Dim matchedInstalledApps As New List(Of InstalledApp)
         For Each item In matchAttributes
-            Dim retPercentage As Double = item(0)
-            Dim licenseApp As LicenseManagerApp = DirectCast(item(1), LicenseManagerApp)
-            Dim installed As InstalledApp = DirectCast(item(2), InstalledApp)
+            Dim licenseApp As LicenseManagerApp = item(1)
+            Dim installed As InstalledApp = item(2)
             If matchedInstalledApps.Contains(installed) Then
             ElseIf licenseApp.MatchedInstalledApp IsNot Nothing Then
             Else
