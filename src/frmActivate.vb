@@ -94,7 +94,7 @@ Friend Class frmActivate
         ' item.
         cbPortNumber.Text = Connect2Server.ActiveConnect2Server.PortNumber.Substring(Connect2Server.ActiveConnect2Server.PortNumber.Length - 2)
         AddHandler Connect2Server.ActiveConnect2Server.NewPortFound, AddressOf NewPortFound
-        AddHandler License.NetworkLicenseChanged2, AddressOf NewNetworkLiceseComes
+        AddHandler License.NetworkLicenseChanged2, AddressOf NewNetworkLicenseComes
         ' Licensed returns a code, and only const_Licensed counts as a full licence.
         Dim lic As Boolean = mLicense.Licensed(False, False, False) = MyPasswords.const_Licensed
         ' This is the default status when neither branch below sets one.
@@ -120,7 +120,7 @@ Friend Class frmActivate
 
     End Sub
 
-    Private Sub NewNetworkLiceseComes(lic As License)
+    Private Sub NewNetworkLicenseComes(lic As License)
         If lic Is mLicense Then
             If mLicense.IsNetworkLicense Then
                 If Me.lbMessage4.InvokeRequired Then
@@ -288,7 +288,7 @@ Friend Class frmActivate
 
             Else
                 ' On confirmation the licence is removed and the dialog closes without refreshing.
-                Dim answ As DialogResult = MessageBox.Show("Do you really want to remove license from this Device?", CStr(MessageBoxTitle), MessageBoxButtons.OKCancel)
+                Dim answ As DialogResult = MessageBox.Show("Do you really want to remove license from this Device?", MessageBoxTitle, MessageBoxButtons.OKCancel)
                 If answ = DialogResult.OK Then
                     mLicense.Deactivate()
                     Me.Close()
@@ -357,7 +357,7 @@ Friend Class frmActivate
 
     End Sub
 
-    Private Sub LinkLabel1_LinkClicked(sender As Object, e As LinkLabelLinkClickedEventArgs) Handles lbMessage2_Network.LinkClicked
+    Private Sub lbMessage2_Network_LinkClicked(sender As Object, e As LinkLabelLinkClickedEventArgs) Handles lbMessage2_Network.LinkClicked
         Try
             Dim mail As New ProcessStartInfo
             mail.FileName = "mailto:" & MyPasswords.AlviRio_Email & "?subject=" & mLicense.mOptions.ProductName.Replace(" ", "%20") & "%20%28Inquiry%20about%20network%20license%29&body="
@@ -388,7 +388,7 @@ Friend Class frmActivate
     Private Sub frmActivate_Closed(sender As Object, e As EventArgs) Handles MyBase.Closed
         ' The handler is on a shared event, so it is removed here to stop calls into a closed
         ' form.
-        RemoveHandler License.NetworkLicenseChanged2, AddressOf NewNetworkLiceseComes
+        RemoveHandler License.NetworkLicenseChanged2, AddressOf NewNetworkLicenseComes
     End Sub
 
     Private Sub picLogo_Click(sender As Object, e As EventArgs) Handles picLogo.Click

@@ -47,10 +47,10 @@ Friend Class frmActivateApps
 
         ' Handlers are attached after the first MapDone, so the initial fill never runs inside one
         ' of these callbacks.
-        AddHandler License.NetworkLicenseChanged2, AddressOf NewNetworkLiceseComes
+        AddHandler License.NetworkLicenseChanged2, AddressOf NewNetworkLicenseComes
     End Sub
 
-    Private Sub NewNetworkLiceseComes(lic As License)
+    Private Sub NewNetworkLicenseComes(lic As License)
 
 
         ' Rows are refreshed through Invoke on the list's thread; any exception from the invoke is
@@ -360,7 +360,7 @@ Friend Class frmActivateApps
     Private Sub updateLvItem(lvItem As ListViewItem, Lic As License, Optional LApp As LicenseManagerApp = Nothing)
         If lvItem Is Nothing Then Exit Sub
 
-        Dim ColIndex As Integer = 0
+        Dim daysLeft As Integer = 0
         Dim colLicenseType As ListViewItem.ListViewSubItem
         Dim colStatus As ListViewItem.ListViewSubItem
         colStatus = lvItem.SubItems(2)
@@ -391,15 +391,15 @@ Friend Class frmActivateApps
                     colStatus.Text &= " (Current User)"
                 End If
 
-            ElseIf Lic.TrialOK(ColIndex, bElapsed) = MyPasswords.const_Licensed Then
+            ElseIf Lic.TrialOK(daysLeft, bElapsed) = MyPasswords.const_Licensed Then
                 ' Object-count trials have no day count to show.
                 If Lic.mOptions.TrialMode = License.TrialMode.ModelSpaceCount Then
                     colStatus.Text = "Trial license."
                 ElseIf bElapsed Then
-                    colStatus.Text = "Trial license. " & ColIndex & " day(s) left (E)."
+                    colStatus.Text = "Trial license. " & daysLeft & " day(s) left (E)."
                 Else
 
-                    colStatus.Text = "Trial license. " & ColIndex & " day(s) left."
+                    colStatus.Text = "Trial license. " & daysLeft & " day(s) left."
                 End If
             Else
                 If Lic.mOptions.TrialMode = License.TrialMode.ModelSpaceCount Then
@@ -417,7 +417,7 @@ Friend Class frmActivateApps
             Dim colUpdateStatus As ListViewItem.ListViewSubItem
             colUpdateStatus = lvItem.SubItems(4)
 
-            Dim bNotGoNotCheck As Boolean = True
+            Dim bNoWebPage As Boolean = True
 
             Dim eStatus As LicenseManagerApp.UpdateStatus
 
@@ -439,7 +439,7 @@ Friend Class frmActivateApps
                 If sWebPage <> "" Then
                     colUpdateStatus.ForeColor = Color.Green
 
-                    bNotGoNotCheck = False
+                    bNoWebPage = False
                 End If
             End If
 
@@ -463,7 +463,7 @@ Friend Class frmActivateApps
 
 
             ' The "▷ " prefix appears only when the cell has a page to open.
-            If bNotGoNotCheck Then
+            If bNoWebPage Then
             Else
                 colUpdateStatus.Text = "▷ " & colUpdateStatus.Text
             End If
@@ -490,20 +490,20 @@ Friend Class frmActivateApps
                 colAppStore = lvApps.Columns.Add("On Autodesk App Store")
                 colAppStore.Width = CInt(colUpdate.Width * 1.5)
             End If
-            Dim CurrectColIndex As ListViewItem.ListViewSubItem
+            Dim appStoreCell As ListViewItem.ListViewSubItem
 
             ' Rows built earlier have only five subitems, so the sixth is added on demand.
             Try
-                CurrectColIndex = lvItem.SubItems(5)
+                appStoreCell = lvItem.SubItems(5)
             Catch ex As Exception
-                CurrectColIndex = lvItem.SubItems.Add("")
+                appStoreCell = lvItem.SubItems.Add("")
             End Try
 
 
-            CurrectColIndex.Text = "▷ Available"
-            CurrectColIndex.Tag = bundleRelated.AppStoreWebPage
+            appStoreCell.Text = "▷ Available"
+            appStoreCell.Tag = bundleRelated.AppStoreWebPage
 
-            CurrectColIndex.ForeColor = Color.Green
+            appStoreCell.ForeColor = Color.Green
 
         End If
     End Sub
@@ -724,7 +724,7 @@ Friend Class frmActivateApps
     ''' Undoes the flags set in Load, so notifications resume after the dialog closes.
     ''' </summary>
     Private Sub frmActivateApps_Closed(sender As Object, e As EventArgs) Handles Me.Closed
-        RemoveHandler License.NetworkLicenseChanged2, AddressOf NewNetworkLiceseComes
+        RemoveHandler License.NetworkLicenseChanged2, AddressOf NewNetworkLicenseComes
         Connect2Server.ActiveConnect2Server.freezeNotification = False
         License.frmActivateApps_Is_On_Suppress_Notification = False
     End Sub
@@ -781,7 +781,7 @@ Friend Class frmActivateApps
         For Each lvItem As ListViewItem In lvApps.Items
             ' Hit-tests only the update cell and, when present, the app-store cell; other cells
             ' are never clickable.
-            If lvItem.Bounds.Contains(Position) = True Then
+            If lvItem.Bounds.Contains(Position) Then
 
                 Dim subitem As ListViewItem.ListViewSubItem = lvItem.SubItems(4)
 
@@ -831,7 +831,7 @@ Friend Class frmActivateApps
         Call MyPasswords.LogoClick()
     End Sub
 
-    Private Sub Elevate(sendner As Object, e As EventArgs) Handles cmdElevate.Click
+    Private Sub Elevate(sender As Object, e As EventArgs) Handles cmdElevate.Click
         If License.LicenseCollection(MyPasswords.mLicense_MY).Count = 0 Then
             MessageBoxShow("No app found", Nothing)
             Exit Sub
@@ -924,7 +924,7 @@ Friend Class frmActivateApps
         End Set
     End Property
 
-    Private Sub PictureBox1_Click(sender As Object, e As EventArgs) Handles pbUpdate.Click
+    Private Sub pbUpdate_Click(sender As Object, e As EventArgs) Handles pbUpdate.Click
         Dim config As LicenseConfig = LicenseConfig.GetConfig(Nothing)
         ' The menu shows the inverse of NoNotification1 and is re-read from config each time it
         ' opens.
