@@ -250,7 +250,6 @@ Class MyPasswords
         End Get
     End Property
     Shared Sub LogoClick()
-        Dim v = AlviRio_Email
         If mLicense_MY Is Nothing Then
             Try
                 Dim url As String = WebPageFromEmail()
@@ -402,7 +401,7 @@ Class MyPasswords
         lb.Text = lb.Text.Replace(s, s2)
         lb.Text = lb.Text.Replace("FENROTOR World", w2)
         lb.Text = lb.Text.Replace(w, w3)
-        Dim p, p2 As Integer
+        Dim p As Integer
         Dim notframeworkString As Boolean = Not RuntimeInformation.FrameworkDescription.StartsWith(".NET Framework")
 
         p = lb.Text.IndexOf(s2)

@@ -136,13 +136,11 @@ Namespace AlviRio.XProtocol
         ''' <param name="Index"></param>
         ''' <returns></returns>
         Public Shared Function Encrypt(ByVal text As String, Optional enckey As KeyValuePair(Of Integer, String) = Nothing, Optional Index As Integer = Nothing) As XMessage
-            Dim rnd As New Random
-
-            Dim RndKey As Integer = mNextKey + 1
+            Dim ReplyKey As Integer = mNextKey + 1
             mNextKey += 1
             Dim KeyStr As String = Guid.NewGuid().ToString()
 
-            mKeys.Add(RndKey, New KeyValuePair(Of Integer, String)(RndKey, KeyStr))
+            mKeys.Add(ReplyKey, New KeyValuePair(Of Integer, String)(ReplyKey, KeyStr))
 
             Dim encKeyStr As String = enckey.Value
             Dim encKeyInt As Integer = enckey.Key
@@ -153,7 +151,7 @@ Namespace AlviRio.XProtocol
                 encKeyInt = -1
             End If
 
-            Dim encline As String = mHeader + text + mSeparator + RndKey.ToString() + "|" + KeyStr
+            Dim encline As String = mHeader + text + mSeparator + ReplyKey.ToString() + "|" + KeyStr
 
             'if the message is too long then Crypt procedure will raise error - make change
             Try
@@ -163,16 +161,14 @@ Namespace AlviRio.XProtocol
             Catch ex As Exception
                 'nothing readable leaves without encryption; the reply key is dropped as well
                 encline = ""
-                mKeys.Remove(RndKey)
+                mKeys.Remove(ReplyKey)
             End Try
 
             Dim e As New XElement("TextMessage")
             e.Add(New XAttribute("text1", encline))
             e.Add(New XAttribute("index", Index))
 
-
-            Dim x As New XMessage(e)
-            Return x
+            Return New XMessage(e)
         End Function
         
         'we decrypt with given key, but if that is shared key then we use concat last mkeys key
